@@ -24,6 +24,7 @@ Public Class Class_Downloader
         _targetDir = targetDir
         Pri_Caption = Caption
         Pri_Start = Now
+        Output_File = Path.Combine(_targetDir, Caption & "_" & Pri_Start.ToString("yyyyMMdd_HHmmss") & ".ts")
     End Sub
 
 
@@ -154,7 +155,7 @@ Public Class Class_Downloader
             ' Error_Index is only reset by a successful write, so more than 25 consecutive empty
             ' or failed passes end the whole process.
             If Error_Index > 25 Then Environment.Exit(0)
-            FlushMemory()
+            MemoryTools.FlushMemory()
         Catch ex As Exception
             Error_Message(ex, "WC_Collect")
         End Try
