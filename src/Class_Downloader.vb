@@ -18,7 +18,7 @@ Public Class Class_Downloader
     Friend Output_File As String                                        'Ouput file name
     Friend Error_Index As Integer = 0                                   'Error index
 
-    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal process As IntPtr, ByVal minimumWorkingSetSize As Integer, ByVal maximumWorkingSetSize As Integer) As Integer
+    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal process As IntPtr, ByVal minimumWorkingSetSize As IntPtr, ByVal maximumWorkingSetSize As IntPtr) As Integer
 
     Public Sub New(targetDir As String, Caption As String)
         _targetDir = targetDir
@@ -80,7 +80,7 @@ Public Class Class_Downloader
         GC.Collect() ' Force a garbage collection
         If Environment.OSVersion.Platform = PlatformID.Win32NT Then
             ' only call this on Windows
-            SetProcessWorkingSetSize(Diagnostics.Process.GetCurrentProcess().Handle, -1, -1)
+            SetProcessWorkingSetSize(Diagnostics.Process.GetCurrentProcess().Handle, New IntPtr(-1), New IntPtr(-1))
         End If
     End Sub
 
@@ -125,7 +125,7 @@ Public Class Class_Downloader
                                 End Using
                             Catch ex As Exception
                                 Error_Message(ex, "WC-Collect.Write")
-                                Exit Try
+                                Throw
                             End Try
                             Pri_URL_Load_list.Remove(URL)
                             Ready_Index += 1

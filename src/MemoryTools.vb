@@ -4,7 +4,7 @@ Imports System.Threading.Tasks
 Module MemoryTools
 
     <DllImport("kernel32.dll")>
-    Private Function SetProcessWorkingSetSize(hProcess As IntPtr, dwMinimumWorkingSetSize As Integer, dwMaximumWorkingSetSize As Integer) As Integer
+    Private Function SetProcessWorkingSetSize(hProcess As IntPtr, dwMinimumWorkingSetSize As IntPtr, dwMaximumWorkingSetSize As IntPtr) As Integer
     End Function
 
     ''' <summary>
@@ -23,7 +23,7 @@ Module MemoryTools
                                ' any failure here is swallowed.
                                If Environment.OSVersion.Platform = PlatformID.Win32NT Then
                                    ' only call this on Windows
-                                   SetProcessWorkingSetSize(Diagnostics.Process.GetCurrentProcess().Handle, -1, -1)
+                                   SetProcessWorkingSetSize(Diagnostics.Process.GetCurrentProcess().Handle, New IntPtr(-1), New IntPtr(-1))
                                End If
                            Catch ex As Exception
 

@@ -58,6 +58,15 @@ Public Class StreamRecTests
         Assert.Equal(2, Downloader.Skiped_Index)
         Assert.Equal("p0p3", File.ReadAllText(Downloader.Output_File))
         Assert.Equal(5, New Stream_info(0, "no url").File_Download_Count) 'five attempts in all
+        Dim Blocked As New Class_Downloader(Directory.CreateTempSubdirectory().FullName, "Video")
+        Directory.CreateDirectory(Blocked.Output_File) 'the append fails
+        Blocked.DownloadFiles({Base & "p0.ts"}.ToList)
+        For Pass As Integer = 1 To 20
+            If Blocked.Skiped_Index = 1 Then Exit For
+            Thread.Sleep(250)
+            Blocked.WC_Collect()
+        Next
+        Assert.Equal({0, 1}, {Blocked.Ready_Index, Blocked.Skiped_Index})
     End Sub
 
     <Fact>
