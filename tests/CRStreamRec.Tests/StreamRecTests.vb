@@ -50,22 +50,14 @@ Public Class StreamRecTests
         Dim Base As String = Serve(New Dictionary(Of String, String) From {{"/p0.ts", "p0"}, {"/p3.ts", "p3"}})
         Dim Downloader As New Class_Downloader(Directory.CreateTempSubdirectory().FullName, "Video")
         Downloader.DownloadFiles({Base & "p0.ts", Base & "p1.ts", "no url", Base & "p3.ts"}.ToList) 'p1: 404, "no url": a failed start
-        For Pass As Integer = 1 To 20
-            If Downloader.Ready_Index + Downloader.Skiped_Index = 4 Then Exit For
-            Thread.Sleep(250)
-            Downloader.WC_Collect()
-        Next
+        Collect(Downloader, 4)
         Assert.Equal(2, Downloader.Skiped_Index)
         Assert.Equal("p0p3", File.ReadAllText(Downloader.Output_File))
         Assert.Equal(5, New Stream_info(0, "no url").File_Download_Count) 'five attempts in all
         Dim Blocked As New Class_Downloader(Directory.CreateTempSubdirectory().FullName, "Video")
         Directory.CreateDirectory(Blocked.Output_File) 'the append fails
         Blocked.DownloadFiles({Base & "p0.ts"}.ToList)
-        For Pass As Integer = 1 To 20
-            If Blocked.Skiped_Index = 1 Then Exit For
-            Thread.Sleep(250)
-            Blocked.WC_Collect()
-        Next
+        Collect(Blocked, 1)
         Assert.Equal({0, 1}, {Blocked.Ready_Index, Blocked.Skiped_Index})
     End Sub
 
@@ -93,6 +85,15 @@ Public Class StreamRecTests
             Thread.Sleep(50)
         Next
         Assert.True(GC.CollectionCount(GC.MaxGeneration) > Before)
+    End Sub
+
+    'Runs WC_Collect until the given number of parts is ready or skipped (5 s at most)
+    Private Shared Sub Collect(Downloader As Class_Downloader, Parts As Integer)
+        For Pass As Integer = 1 To 20
+            If Downloader.Ready_Index + Downloader.Skiped_Index = Parts Then Exit For
+            Thread.Sleep(250)
+            Downloader.WC_Collect()
+        Next
     End Sub
 
     'Runs the loader's loop until the .ts files hold as many bytes as expected (20 s at most), closes it and returns their contents
