@@ -96,16 +96,16 @@ Public Class Class_Downloader
 
             ' Iterates a sorted copy of the keys, so entries can be removed from the dictionary
             ' inside the loop.
-            Dim URLCollect As List(Of Integer) = Pri_URL_Load_list.Keys.ToList
-            URLCollect.Sort()
+            Dim Index_List As List(Of Integer) = Pri_URL_Load_list.Keys.ToList
+            Index_List.Sort()
 
             ' An empty list counts toward the emergency brake just like a failure.
-            If URLCollect.Count = 0 Then Error_Index += 1
+            If Index_List.Count = 0 Then Error_Index += 1
 
-            For Each URL As Integer In URLCollect 'write the downloaded URL's in the right order 
+            For Each Index As Integer In Index_List 'write the downloaded URL's in the right order 
 
                 Dim URLTable As Stream_info
-                URLTable = Pri_URL_Load_list(URL)
+                URLTable = Pri_URL_Load_list(Index)
 
                 If URLTable.File_Ready = False Then
                     ' Stop at the first part that is still pending and has retries left, so later
@@ -127,7 +127,7 @@ Public Class Class_Downloader
                                 Error_Message(ex, "WC-Collect.Write")
                                 Throw
                             End Try
-                            Pri_URL_Load_list.Remove(URL)
+                            Pri_URL_Load_list.Remove(Index)
                             Ready_Index += 1
                             File_Write()
                             Error_Index = 0 ' reset the emergency break counter (correct write - no Emergency)
@@ -135,12 +135,12 @@ Public Class Class_Downloader
                             Error_Message(ex, "WC-Collect.Merge")
                             Error_Index += 1
                             Skiped_Index += 1
-                            Pri_URL_Load_list.Remove(URL)
+                            Pri_URL_Load_list.Remove(Index)
                         End Try
                     Else
                         Error_Index += 1
                         Skiped_Index += 1
-                        Pri_URL_Load_list.Remove(URL)
+                        Pri_URL_Load_list.Remove(Index)
                     End If
                 ElseIf URLTable.File_Download_Count > 4 Then
                     ' Reached after five or more attempts without a usable result: the part is
@@ -148,7 +148,7 @@ Public Class Class_Downloader
                     Dim dataLength As Integer = If(URLTable.File_Data Is Nothing, 0, URLTable.File_Data.Length)
                     Console.WriteLine("No Data in File " & Ready_Index & " (" & URLTable.File_URL & ") " & dataLength)
                     Error_Message(Nothing, "No Data in File " & Ready_Index & " (" & URLTable.File_URL & ") " & dataLength)
-                    Pri_URL_Load_list.Remove(URL)
+                    Pri_URL_Load_list.Remove(Index)
                     Skiped_Index += 1
                 End If
             Next
