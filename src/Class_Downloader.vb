@@ -92,8 +92,6 @@ Public Class Class_Downloader
         Await Task.CompletedTask
         Try
 
-            Dim FNO As New FileInfo(Output_File)
-
             ' Iterates a sorted copy of the keys, so entries can be removed from the dictionary
             ' inside the loop.
             Dim Index_List As List(Of Integer) = Pri_URL_Load_list.Keys.ToList
@@ -119,7 +117,7 @@ Public Class Class_Downloader
                         Try
                             Try
                                 Error_Message(Nothing, "Write: " & URLTable.File_URL & " FileID:" & URLTable.File_Index)
-                                Using binWriter As New BinaryWriter(File.Open(FNO.FullName, FileMode.Append))
+                                Using binWriter As New BinaryWriter(File.Open(Output_File, FileMode.Append))
                                     binWriter.Write(sendData)
                                     binWriter.Close()
                                 End Using
