@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Threading.Tasks
 
 Public Class Class_Downloader
 
@@ -75,8 +74,7 @@ Public Class Class_Downloader
     ''' <summary>
     ''' Clear .Net memory
     ''' </summary>
-    Friend Async Sub FlushMemory()
-        Await Task.WhenAll()
+    Friend Sub FlushMemory()
         GC.Collect() ' Force a garbage collection
         If Environment.OSVersion.Platform = PlatformID.Win32NT Then
             ' only call this on Windows
@@ -88,8 +86,7 @@ Public Class Class_Downloader
     ''' Check loaded Streampart in order and write the data to file
     ''' </summary>
 
-    Friend Async Sub WC_Collect()
-        Await Task.CompletedTask
+    Friend Sub WC_Collect()
         Try
 
             ' Iterates a sorted copy of the keys, so entries can be removed from the dictionary
