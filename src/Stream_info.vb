@@ -32,7 +32,7 @@ Public Class Stream_info
             Dim WC As New Net.WebClient
             AddHandler WC.DownloadDataCompleted, AddressOf Download_Ready
 
-            WC.DownloadDataAsync(New Uri((File_URL).Replace(vbLf, "")))
+            WC.DownloadDataAsync(New Uri(File_URL.Replace(vbLf, "")))
         Catch ex As Exception
             Error_Message(ex, "Download_start - " & File_URL)
             File_Ready = False
